@@ -818,7 +818,7 @@ Public Class clsSetting
     ''' </summary>
     Public Sub fetchLocation(ByVal pgrd As DataGridView)
         Try
-            dbLoc = New DLL_Connection.clsDB(clsSQL.fetchLocation)
+            dbLoc = New DLL_Connection.clsDB(clsSQL.fetchLocation(msLang))
             ' DataSource is cleared before the columns are added and set again last.
             pgrd.DataSource = Nothing
 
