@@ -118,15 +118,11 @@ Public Class clsSQL
     End Function
 
     ''' <summary>
-    ''' The clinic schedule in force on pdt: the latest one made by that day. Its times come as
-    ''' HH:mm text. The schedule is the clinic's own, so psLocationID does not narrow it.
+    ''' The clinic schedule in force on pdt: the latest one made by that day. The schedule is the
+    ''' clinic's own, so psLocationID does not narrow it.
     ''' </summary>
     Public Function fetchSche(ByVal pdt As Date, ByVal psLocationID As String) As OdbcCommand
-        Return cmd("SELECT schedule_id, schedule_period, schedule_am_duty, schedule_pm_duty, schedule_night_duty, " &
-                   "TIME_FORMAT(schedule_am_start_time, '%H:%i') AS schedule_am_start_time, TIME_FORMAT(schedule_am_end_time, '%H:%i') AS schedule_am_end_time, " &
-                   "TIME_FORMAT(schedule_pm_start_time, '%H:%i') AS schedule_pm_start_time, TIME_FORMAT(schedule_pm_end_time, '%H:%i') AS schedule_pm_end_time, " &
-                   "TIME_FORMAT(schedule_night_start_time, '%H:%i') AS schedule_night_start_time, TIME_FORMAT(schedule_night_end_time, '%H:%i') AS schedule_night_end_time " &
-                   "FROM schedule WHERE DATE(create_dt) <= ? ORDER BY schedule_id DESC LIMIT 1", pdt.Date)
+        Return cmd("SELECT * FROM schedule WHERE DATE(create_dt) <= ? ORDER BY schedule_id DESC LIMIT 1", pdt.Date)
     End Function
 #End Region
 

@@ -14,19 +14,20 @@ CREATE TABLE general_setting (
   update_dt DATETIME
 );
 
+-- Session times are HH:mm text, the form the schedule screens build and compare.
 CREATE TABLE schedule (
   schedule_id INT AUTO_INCREMENT PRIMARY KEY,
-  schedule_start_time TIME,
-  schedule_end_time TIME,
+  schedule_start_time VARCHAR(5),
+  schedule_end_time VARCHAR(5),
   schedule_period INT,
-  schedule_am_start_time TIME,
-  schedule_am_end_time TIME,
+  schedule_am_start_time VARCHAR(5),
+  schedule_am_end_time VARCHAR(5),
   schedule_am_duty INT,
-  schedule_pm_start_time TIME,
-  schedule_pm_end_time TIME,
+  schedule_pm_start_time VARCHAR(5),
+  schedule_pm_end_time VARCHAR(5),
   schedule_pm_duty INT,
-  schedule_night_start_time TIME,
-  schedule_night_end_time TIME,
+  schedule_night_start_time VARCHAR(5),
+  schedule_night_end_time VARCHAR(5),
   schedule_night_duty INT,
   schedule_status INT NOT NULL DEFAULT 1,
   create_by VARCHAR(50),
@@ -184,7 +185,7 @@ INSERT INTO general_setting (genSet_name, genSet_val) VALUES
   ('pres_age_grpC_frm', '18'),
   ('pres_age_grpC_to', '64'),
   ('pres_age_grpD_frm', '65'),
-  ('pres_age_grpD_to', '120'),
+  ('pres_age_grpD_to', '99'),
   ('get_med_use', '0'),
   ('payment_dispense', '0'),
   ('pat_field', '1;1;1;1;1;1;1'),

@@ -1229,11 +1229,9 @@ Public Class clsSetting
                     ' Only Modified and Added rows are written; deleted rows are skipped.
                     Select Case dr.RowState
                         Case DataRowState.Modified
-                            ' Backslashes are doubled because MySQL reads a backslash in a string
-                            ' literal as an escape.
-                            If Not db.bExNonQuery(clsSQL.updateGenSet(dr("genSet_name").ToString.Trim, Replace(dr("genSet_val").ToString.Trim, "\", "\\"), psStaff), True, "", "tcma") Then Return False
+                            If Not db.bExNonQuery(clsSQL.updateGenSet(dr("genSet_name").ToString.Trim, dr("genSet_val").ToString.Trim, psStaff), True, "", "tcma") Then Return False
                         Case DataRowState.Added
-                            If Not db.bExNonQuery(clsSQL.InsertGenSet(dr("genSet_name").ToString.Trim, Replace(dr("genSet_val").ToString.Trim, "\", "\\"), psStaff), True, "", "tcma") Then Return False
+                            If Not db.bExNonQuery(clsSQL.InsertGenSet(dr("genSet_name").ToString.Trim, dr("genSet_val").ToString.Trim, psStaff), True, "", "tcma") Then Return False
                     End Select
                 Next
 
@@ -1260,7 +1258,7 @@ Public Class clsSetting
                 For i As Integer = 0 To dt.Rows.Count - 1
                     Dim sGenID As String = dt.Rows(i).Item("genSet_name").ToString.Trim
 
-                    If Not db.bExNonQuery(clsSQL.updateGenSet(sGenID, Replace(dt.Rows(i).Item("genSet_val").ToString.Trim, "\", "\\"), psStaff), True, "", "tcma") Then Return False
+                    If Not db.bExNonQuery(clsSQL.updateGenSet(sGenID, dt.Rows(i).Item("genSet_val").ToString.Trim, psStaff), True, "", "tcma") Then Return False
                 Next
 
                 dt = Nothing
@@ -2826,7 +2824,7 @@ Public Class clsSetting
             For i As Integer = 0 To dt.Rows.Count - 1
                 Dim sGenID As String = dt.Rows(i).Item("genSet_name").ToString.Trim
 
-                If Not db.bExNonQuery(clsSQL.updatepwdSet(sGenID, Replace(dt.Rows(i).Item("genSet_val").ToString.Trim, "\", "\\"), sStaff), True, "", "tcma") Then Return False
+                If Not db.bExNonQuery(clsSQL.updatepwdSet(sGenID, dt.Rows(i).Item("genSet_val").ToString.Trim, sStaff), True, "", "tcma") Then Return False
             Next
 
             dt = Nothing
