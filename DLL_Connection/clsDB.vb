@@ -94,11 +94,16 @@ Public Class clsDB
     End Sub
 
     ''' <summary>
-    ''' Runs the query again into the same table. Pending changes are dropped.
+    ''' Runs the query again into the same table. Pending changes are dropped. The reloaded rows
+    ''' come in before the old ones go, as a grid under Mono bound to a table that turns empty
+    ''' adds a row of its own.
     ''' </summary>
     Public Sub updateDataSet()
-        DataTable.Clear()
+        Dim drOld As List(Of DataRow) = DataTable.Rows.Cast(Of DataRow).ToList()
         _da.Fill(DataTable)
+        For Each dr As DataRow In drOld
+            DataTable.Rows.Remove(dr)
+        Next
         DataTable.AcceptChanges()
     End Sub
 

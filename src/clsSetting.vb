@@ -882,7 +882,7 @@ Public Class clsSetting
                     MsgBox("服務地點名稱重複", MsgBoxStyle.Exclamation, "提示")
                     Return False
                 Else
-                    dbLoc.DataView(piRowIndex)("location_name") = Replace(psLocation.Trim, "'", "''")
+                    dbLoc.DataView(piRowIndex)("location_name") = psLocation.Trim
 
                     Select Case msLang
                         Case "tc"
@@ -1057,7 +1057,7 @@ Public Class clsSetting
                 ' Only in edit mode is the row's own id excluded, so keeping a room's name while
                 ' editing is not a duplicate.
                 If bRoomEditMode AndAlso dbRoom.DataView(piRowIndex)("room_id").ToString.Trim <> "" Then
-                    sFilter = " AND room_id <> " & dbRoom.DataView(piRowIndex)("room_id").ToString.Trim & ""
+                    sFilter = " AND room_id <> '" & dbRoom.DataView(piRowIndex)("room_id").ToString.Trim & "'"
                 End If
 
                 If dbRoom.DataTable.Select("room_name = '" & Replace(psRoom.Trim, "'", "''") & "' " & sFilter & "").Length = 0 Then
@@ -1066,10 +1066,11 @@ Public Class clsSetting
                             drNew = dbRoom.DataTable.NewRow()
                             drNew("room_id") = sMaxRoomID(psLocationID)
                             drNew("room_name") = psRoom.Trim
+                            drNew("location_id") = psLocationID
                             dbRoom.DataTable.Rows.Add(drNew)
                             Return True
                         Case "EDIT"
-                            dbRoom.DataView(piRowIndex)("room_name") = Replace(psRoom.Trim, "'", "''")
+                            dbRoom.DataView(piRowIndex)("room_name") = psRoom.Trim
                             dbRoom.DataView(piRowIndex).EndEdit()
                             Return True
                         Case "DEL"

@@ -26,3 +26,16 @@ Public Module Dialogs
         Return lst
     End Function
 End Module
+
+Public Module Screens
+    ''' <summary>
+    ''' A grid on a form, as the settings screens hold it, so that binding fills its rows.
+    ''' </summary>
+    Public Function NewGrid() As DataGridView
+        Dim frm As New Form
+        Dim grd As New DataGridView
+        frm.Controls.Add(grd)
+        grd.BindingContext = frm.BindingContext
+        Return grd
+    End Function
+End Module
