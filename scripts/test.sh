@@ -5,6 +5,7 @@ set -e
 ROOT=$(cd "$(dirname "$0")/.." && pwd)
 cd "$ROOT"
 scripts/scratch-db.sh TCMA 3307
+scripts/mail-server.sh
 export MONO_IOMAP=all
 export PATH="$ROOT/stubs:$PATH"
 dotnet build DLL_Setting.slnx

@@ -1288,7 +1288,7 @@ Public Class clsSetting
         If File.Exists(sConfigPath) Then
             sFinal = sConfigPath
         Else
-            sFinal = sCurrLoc.Substring(0, sCurrLoc.LastIndexOf("\")) & "\Config"
+            sFinal = sCurrLoc.Substring(0, sCurrLoc.LastIndexOf(Path.DirectorySeparatorChar)) & "\Config"
         End If
 
         Dim sType As String = ""
@@ -1420,14 +1420,14 @@ Public Class clsSetting
                 Dim files As String() = Directory.GetFiles(sDataPath & "tcma")
 
                 For Each sFile As String In files
-                    File.Copy(sFile, psBackupPath & "\" & sDateTime & "\tcma\" & sFile.Substring(sFile.LastIndexOf("\") + 1))
+                    File.Copy(sFile, psBackupPath & "\" & sDateTime & "\tcma\" & sFile.Substring(sFile.LastIndexOf(Path.DirectorySeparatorChar) + 1))
                 Next
 
                 If Not Directory.Exists(psBackupPath & "\" & sDateTime & "\tcma_log") Then Directory.CreateDirectory(psBackupPath & "\" & sDateTime & "\tcma_log")
                 files = Directory.GetFiles(sDataPath & "tcma_log")
 
                 For Each sFile As String In files
-                    File.Copy(sFile, psBackupPath & "\" & sDateTime & "\tcma_log\" & sFile.Substring(sFile.LastIndexOf("\") + 1))
+                    File.Copy(sFile, psBackupPath & "\" & sDateTime & "\tcma_log\" & sFile.Substring(sFile.LastIndexOf(Path.DirectorySeparatorChar) + 1))
                 Next
 
                 ' File.Copy does not overwrite, so every target must be new; the fresh timestamp
@@ -2607,7 +2607,7 @@ Public Class clsSetting
             ' Each key drops the parent path but keeps the folder's own name, lowercased. With
             ' pathToDirectory <b>\image, the file <b>\image\loc1\P.jpg gives image\loc1\p.jpg.
             ' Names that differ only by case collide, and Dictionary.Add throws on the duplicate.
-            filesDictionary.Add(fileInfo.FullName.Replace(directoryInfo.Parent.FullName + "\", "").ToLower(), fileInfo.FullName)
+            filesDictionary.Add(fileInfo.FullName.Replace(directoryInfo.Parent.FullName + Path.DirectorySeparatorChar, "").ToLower(), fileInfo.FullName)
         Next
     End Sub
 

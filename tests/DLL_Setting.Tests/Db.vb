@@ -28,3 +28,35 @@ Public Module Db
         End Using
     End Function
 End Module
+
+Public Module Repo
+    ''' <summary>
+    ''' The repository's root, where scripts/ and .run/ are.
+    ''' </summary>
+    Public Function Root() As String
+        Dim dir As New IO.DirectoryInfo(AppDomain.CurrentDomain.BaseDirectory)
+        Do Until IO.Directory.Exists(IO.Path.Combine(dir.FullName, "scripts"))
+            dir = dir.Parent
+        Loop
+        Return dir.FullName
+    End Function
+
+    ''' <summary>
+    ''' Writes the SMTP file beside the program, pointing at the tests' mail server.
+    ''' </summary>
+    Public Sub WriteSmtpFile(Optional ByVal psTo As String = "admin@clinic.test", Optional ByVal psSubject As String = "Clinic notice")
+        Dim sRows As String = String.Concat(From kv In {({"smptaddr", "localhost"}), ({"port", "2525"}), ({"from", "clinic@clinic.test"}), ({"pw", "secret"}), ({"to", psTo}), ({"subject", psSubject})}
+                                            Select "<setting><value>" & Security.SecurityElement.Escape(kv(1)) & "</value><name>" & kv(0) & "</name></setting>")
+        IO.File.WriteAllText(IO.Path.Combine(Application.StartupPath, "SMTP"), "<config>" & sRows & "</config>")
+    End Sub
+
+    ''' <summary>
+    ''' The messages the mail server received since the call began, each with its recipients first.
+    ''' </summary>
+    Public Function MailsDuring(ByVal pCall As Action) As List(Of String)
+        Dim sDir As String = IO.Path.Combine(Root(), ".run", "mail", "in")
+        Dim before As New HashSet(Of String)(IO.Directory.GetFiles(sDir))
+        pCall()
+        Return IO.Directory.GetFiles(sDir).Where(Function(f) Not before.Contains(f)).OrderBy(Function(f) f).Select(Function(f) IO.File.ReadAllText(f)).ToList()
+    End Function
+End Module
