@@ -25,13 +25,10 @@ End Enum
 
 Public Class SevenZipBase
     ''' <summary>
-    ''' SharpZipLib needs no native library, so the path is only kept.
+    ''' SharpZipLib needs no native library, so the path is not used.
     ''' </summary>
     Public Shared Sub SetLibraryPath(ByVal libraryPath As String)
-        LibraryPath = libraryPath
     End Sub
-
-    Public Shared Property LibraryPath As String
 End Class
 
 Public Class SevenZipCompressor
