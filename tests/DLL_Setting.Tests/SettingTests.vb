@@ -205,12 +205,13 @@ Public Class SettingTests
 
     <Fact>
     Public Sub BSaveDBUploadKeepsNothingWhenAStatementFails()
+        Dim sBefore As String = Scalar("SELECT genSet_val FROM general_setting WHERE genSet_name = 'backup_path'")
         Dim dt As DataTable = setting.dtGenSet()
         dt.Select("genSet_name = 'backup_path'")(0)("genSet_val") = "D:\Lost"
         ' A second row with an existing name fails its insert.
         dt.Rows.Add("dispense_unit", "x")
         Assert.False(setting.bSaveDBUpload(dt, "tester"))
-        Assert.Equal("", Scalar("SELECT genSet_val FROM general_setting WHERE genSet_name = 'backup_path'"))
+        Assert.Equal(sBefore, Scalar("SELECT genSet_val FROM general_setting WHERE genSet_name = 'backup_path'"))
     End Sub
 
     <Fact>
