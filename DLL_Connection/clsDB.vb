@@ -30,7 +30,6 @@ Public Class clsDB
 
     Public ReadOnly Property DataTable As DataTable
         Get
-            If _ds.Tables.Count = 0 Then _ds.Tables.Add()
             Return _ds.Tables(0)
         End Get
     End Property

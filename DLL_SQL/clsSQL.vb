@@ -170,7 +170,7 @@ Public Class clsSQL
     ''' <summary>
     ''' Locations with status as the display text of psLang.
     ''' </summary>
-    Public Function fetchLocation(Optional ByVal psLang As String = "tc") As OdbcCommand
+    Public Function fetchLocation(ByVal psLang As String) As OdbcCommand
         Dim i As Integer = Math.Max(0, Array.IndexOf({"tc", "sc", "en"}, psLang))
         Return cmd("SELECT location_id, location_name, location_addr, location_contact_name, location_tel, location_ip_addr, " &
                    "CASE location_status WHEN 1 THEN ? ELSE ? END AS status, location_status, update_by, update_dt FROM location ORDER BY location_id",
