@@ -163,16 +163,16 @@ Public Class clsDB
     ''' rolled back and False returned.
     ''' </summary>
     Public Function bCommitTransaction(Optional ByVal pbLog As Boolean = True) As Boolean
+        Dim bDone As Boolean = False
         Try
             _trans.Commit()
-            Return True
+            bDone = True
         Catch ex As Exception
             If pbLog Then EL.errLog(ex, "")
-            endTransaction(False)
-            Return False
         Finally
-            endTransaction(True)
+            endTransaction(bDone)
         End Try
+        Return bDone
     End Function
 
     ''' <summary>
