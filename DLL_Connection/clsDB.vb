@@ -160,9 +160,11 @@ Public Class clsDB
 
     ''' <summary>
     ''' Commits the open transaction and closes its connection. On failure the transaction is
-    ''' rolled back and False returned.
+    ''' rolled back and False returned. With no open transaction, as after a failed statement
+    ''' that ended it, False is returned and nothing logged.
     ''' </summary>
     Public Function bCommitTransaction(Optional ByVal pbLog As Boolean = True) As Boolean
+        If _trans Is Nothing Then Return False
         Dim bDone As Boolean = False
         Try
             _trans.Commit()

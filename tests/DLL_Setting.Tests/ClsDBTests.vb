@@ -29,6 +29,20 @@ Public Class ClsDBTests
     End Sub
 
     <Fact>
+    Public Sub RefusedStatementEndsTheTransactionAndIsLoggedOnce()
+        Dim sLog As String = IO.Path.Combine(Application.StartupPath, "ErrorLog.txt")
+        Dim sBefore As String = If(IO.File.Exists(sLog), IO.File.ReadAllText(sLog), "")
+        Dim db As New clsDB
+        db.beginTransaction(True, "")
+        Assert.True(db.bExNonQuery(clsSQL.UpdateSetting("kg", "dispense_unit", ""), True, "", "tcma"))
+        Assert.False(db.bExNonQuery("INSERT INTO no_such_table VALUES (1)", True, "", "tcma"))
+        Assert.False(db.bCommitTransaction(True))
+        Assert.Equal("g", Scalar("SELECT genSet_val FROM general_setting WHERE genSet_name = 'dispense_unit'"))
+        Dim sAdded As String = IO.File.ReadAllText(sLog).Substring(sBefore.Length)
+        Assert.Single(Text.RegularExpressions.Regex.Matches(sAdded, "^\d{4}-\d\d-\d\d \d\d:\d\d:\d\d ", Text.RegularExpressions.RegexOptions.Multiline))
+    End Sub
+
+    <Fact>
     Public Sub UpdateDataSetDropsPendingChanges()
         Dim db As New clsDB(clsSQL.GetSetting("dispense_unit"))
         db.DataView(0)("genSet_val") = "changed"
