@@ -606,7 +606,7 @@ Public Class clsSetting
                         CInt(imgSrc.Height / scale))
 
                 ' Copy the source image into the Result Bitmap.
-                Result.SetResolution(imgSrc.HorizontalResolution, imgSrc.VerticalResolution)
+                If imgSrc.HorizontalResolution > 0 Then Result.SetResolution(imgSrc.HorizontalResolution, imgSrc.VerticalResolution)
 
                 Graphic = Graphics.FromImage(Result)
                 Graphic.InterpolationMode =
@@ -624,7 +624,7 @@ Public Class clsSetting
                 Result =
                     New Bitmap(imgSrc.Width, imgSrc.Height)
                 ' Copy the source image into the Result Bitmap.
-                Result.SetResolution(imgSrc.HorizontalResolution, imgSrc.VerticalResolution)
+                If imgSrc.HorizontalResolution > 0 Then Result.SetResolution(imgSrc.HorizontalResolution, imgSrc.VerticalResolution)
                 Graphic = Graphics.FromImage(Result)
                 Graphic.InterpolationMode = InterpolationMode.HighQualityBicubic
                 Graphic.DrawImage(imgSrc,
@@ -677,7 +677,7 @@ Public Class clsSetting
                         CInt(imgSrc.Height / scale))
 
                 ' Copy the source image into the Result Bitmap.
-                Result.SetResolution(imgSrc.HorizontalResolution, imgSrc.VerticalResolution)
+                If imgSrc.HorizontalResolution > 0 Then Result.SetResolution(imgSrc.HorizontalResolution, imgSrc.VerticalResolution)
 
                 Graphic = Graphics.FromImage(Result)
                 Graphic.InterpolationMode =
@@ -695,7 +695,7 @@ Public Class clsSetting
                 Result =
                     New Bitmap(imgSrc.Width, imgSrc.Height)
                 ' Copy the source image into the Result Bitmap.
-                Result.SetResolution(imgSrc.HorizontalResolution, imgSrc.VerticalResolution)
+                If imgSrc.HorizontalResolution > 0 Then Result.SetResolution(imgSrc.HorizontalResolution, imgSrc.VerticalResolution)
                 Graphic = Graphics.FromImage(Result)
                 Graphic.InterpolationMode = InterpolationMode.HighQualityBicubic
                 Graphic.DrawImage(imgSrc,
@@ -750,7 +750,7 @@ Public Class clsSetting
         ' 24-bit RGB has no alpha, so transparent parts end up on the white fill.
         Dim bmPhoto = New System.Drawing.Bitmap(Width, _
         Height, System.Drawing.Imaging.PixelFormat.Format24bppRgb)
-        bmPhoto.SetResolution(imgPhoto.HorizontalResolution, imgPhoto.VerticalResolution)
+        If imgPhoto.HorizontalResolution > 0 Then bmPhoto.SetResolution(imgPhoto.HorizontalResolution, imgPhoto.VerticalResolution)
 
         Dim grPhoto = Graphics.FromImage(bmPhoto)
         grPhoto.Clear(Color.White)

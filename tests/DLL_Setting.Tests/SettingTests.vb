@@ -239,9 +239,7 @@ Public Class SettingTests
 
     <Fact>
     Public Sub ImagesConvertAndFit()
-        ' Under Mono a new bitmap has no resolution, and JPEG keeps none; images from a file have one.
         Dim bmp As New Bitmap(800, 600)
-        bmp.SetResolution(96, 96)
         Using g As Graphics = Graphics.FromImage(bmp)
             g.Clear(Color.Red)
         End Using
@@ -255,13 +253,10 @@ Public Class SettingTests
 
         ' Shrinks to the box keeping its shape, and never enlarges.
         Dim pic As New PictureBox With {.Width = 200, .Height = 200}
-        Dim png As New MemoryStream
-        bmp.Save(png, Imaging.ImageFormat.Png)
-        setting.AutosizeImage(png, pic)
+        setting.AutosizeImage(ms, pic)
         Assert.Equal(New Size(200, 150), pic.Image.Size)
         Dim sFile As String = Path.GetTempFileName()
         Dim small As New Bitmap(100, 80)
-        small.SetResolution(96, 96)
         small.Save(sFile, Imaging.ImageFormat.Png)
         Using fs As New FileStream(sFile, FileMode.Open)
             setting.AutosizeImage(fs, pic, PictureBoxSizeMode.Zoom)
