@@ -2110,7 +2110,7 @@ Public Class clsSetting
         Dim sEnd As String = ""
         Dim bRestTime As Boolean = False
 
-        dbCMPSche.DataView.RowFilter = "staff_id = '" & psStaffID & "' AND cmpSchedule_all = '" & IIf(pbScheAll, 1, 0) & "'"
+        dbCMPSche.DataView.RowFilter = "staff_id = '" & psStaffID & "' AND cmpSchedule_location_id = '" & psLocationID & "' AND cmpSchedule_all = '" & IIf(pbScheAll, 1, 0) & "'"
         ' The last row of the filtered view is taken as the current schedule. The view must not be
         ' empty, or index -1 throws to the caller.
         With dbCMPSche.DataView(dbCMPSche.DataView.Count - 1)

@@ -110,6 +110,17 @@ Public Class CmpScheduleTests
     End Sub
 
     <Fact>
+    Public Sub DoctorAtTwoLocationsIsPaintedWithEachLocationsDays()
+        Exec("INSERT INTO cmp_schedule (cmpSchedule_id, staff_id, cmpSchedule_location_id, cmpSchedule_all, cmpSchedule_tue, cmpSchedule_fri, cmpSchedule_status) VALUES " &
+             "(6, '1-001', 3, 1, '10:00-11:00', NULL, 1), (7, '1-001', 4, 1, NULL, '15:00-16:00', 1)")
+        setting.bRefreshSche(Today, grd)
+        setting.bRefreshCMPSche("1-001", "3", optAll, optPeriod, dtpStart, dtpEnd, grd)
+        Assert.Equal("1@10:00,1@10:30", Marked())
+        setting.bRefreshCMPSche("1-001", "4", optAll, optPeriod, dtpStart, dtpEnd, grd)
+        Assert.Equal("4@15:00,4@15:30", Marked())
+    End Sub
+
+    <Fact>
     Public Sub CancelDropsThePendingSchedule()
         setting.bRefreshSche(Today, grd)
         setting.bActiveCMPSche("1-001", True, True, Today, Today, "1", grd, True)
