@@ -71,8 +71,8 @@ Public Class clsSalary
         clsOthers.addColumn(pgrd, psHeader(6, 2), "payItem_name_en", , , pbValue(piLang, 2), True)
         clsOthers.addColumn(pgrd, psHeader(7, piLang), "payItem_package", , , False, True)
         clsOthers.addColumn(pgrd, psHeader(7, piLang), "salary_cal_method", , , False, True)
-        ' The backslash makes the final 0 a literal character, so 1234.5 shows as "1234.50".
-        clsOthers.addColumn(pgrd, psHeader(8, piLang), "salary_amt", , , False, True, , "####0.0\0", DataGridViewContentAlignment.MiddleRight)
+        ' Two decimals, so 1234.5 shows as "1234.50".
+        clsOthers.addColumn(pgrd, psHeader(8, piLang), "salary_amt", , , False, True, , "####0.00", DataGridViewContentAlignment.MiddleRight)
         clsOthers.addColumn(pgrd, psHeader(9, piLang), "salary_formula", , , True, True)
         clsOthers.addColumn(pgrd, psHeader(10, piLang), "create_by", , , False, True)
         clsOthers.addColumn(pgrd, psHeader(11, piLang), "create_dt", , , False, True)

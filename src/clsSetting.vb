@@ -543,7 +543,7 @@ Public Class clsSetting
 
     Public Function ConvertToByteArray(ByVal value As Bitmap) As Byte()
         ' If GetEncoder finds no matching codec this is Nothing, and Save throws to the caller.
-        Dim jgpEncoder As Imaging.ImageCodecInfo = GetEncoder(Imaging.ImageFormat.Bmp)
+        Dim jgpEncoder As Imaging.ImageCodecInfo = GetEncoder(Imaging.ImageFormat.Jpeg)
         Dim myEncoder As Imaging.Encoder = Imaging.Encoder.Quality
         Dim myEncoderParameters As New Imaging.EncoderParameters(1)
         Dim myEncoderParameter As New Imaging.EncoderParameter(myEncoder, 50L)
@@ -1875,6 +1875,7 @@ Public Class clsSetting
             If psStaffID Is Nothing Then Exit Function
 
             buildSchedule(psStaffID, True, Convert.ToBoolean(dbCMPSche.DataView(dbCMPSche.DataView.Count - 1)("cmpSchedule_all")), pdtStart.Value, pdtEnd.Value, psLocationID, pgrd)
+            Return True
         Catch ex As Exception
             EL.errLog(ex, "")
             Return False
@@ -2171,6 +2172,7 @@ Public Class clsSetting
             Next
 
         End With
+        Return True
     End Function
 
     ''' <summary>
@@ -2446,7 +2448,7 @@ Public Class clsSetting
             Return True
         Catch ex As Exception
             EL.errLog(ex, "")
-            Return True
+            Return False
         End Try
     End Function
 

@@ -69,7 +69,7 @@ Public Class CmpScheduleTests
         Next
         grd.Item(2, RowOf("16:00")).ErrorText = "CMPREST"
         Assert.True(setting.bUpdateCMPSche("1-001", True, Today, Today, "1", grd))
-        setting.buildSchedule("1-001", True, True, Today, Today, "1", grd)
+        Assert.True(setting.buildSchedule("1-001", True, True, Today, Today, "1", grd))
         Assert.Equal("0@09:00,0@09:30,2@16:00", Marked())
 
         ' Clearing leaves the clinic's rest rows.
@@ -114,7 +114,7 @@ Public Class CmpScheduleTests
         Exec("INSERT INTO cmp_schedule (cmpSchedule_id, staff_id, cmpSchedule_location_id, cmpSchedule_all, cmpSchedule_tue, cmpSchedule_fri, cmpSchedule_status) VALUES " &
              "(6, '1-001', 3, 1, '10:00-11:00', NULL, 1), (7, '1-001', 4, 1, NULL, '15:00-16:00', 1)")
         setting.bRefreshSche(Today, grd)
-        setting.bRefreshCMPSche("1-001", "3", optAll, optPeriod, dtpStart, dtpEnd, grd)
+        Assert.True(setting.bRefreshCMPSche("1-001", "3", optAll, optPeriod, dtpStart, dtpEnd, grd))
         Assert.Equal("1@10:00,1@10:30", Marked())
         setting.bRefreshCMPSche("1-001", "4", optAll, optPeriod, dtpStart, dtpEnd, grd)
         Assert.Equal("4@15:00,4@15:30", Marked())

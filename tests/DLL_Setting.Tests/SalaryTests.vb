@@ -33,8 +33,7 @@ Public Class SalaryTests
         Assert.Equal({"staff_name", "payGrp_item_name_en", "payItem_name_en", "salary_formula"},
                      grd.Columns.Cast(Of DataGridViewColumn).Where(Function(c) c.Visible).Select(Function(c) c.Name).ToArray())
         Assert.Equal("Salary Amount", grd.Columns("salary_amt").HeaderText)
-        ' The format keeps one decimal and adds a literal 0.
-        Assert.Equal("1234.60", grd.Rows(2).Cells("salary_amt").FormattedValue)
+        Assert.Equal("1234.56", grd.Rows(2).Cells("salary_amt").FormattedValue)
         Assert.Equal("Dr Lee", grd.Rows(2).Cells("staff_name").Value)
 
         Dim grdTc As DataGridView = NewGrid()

@@ -249,7 +249,7 @@ Public Class SettingTests
         Assert.Null(setting.Byte2Image({1}))
         Assert.Equal(Imaging.ImageFormat.Bmp.Guid, setting.GetEncoder(Imaging.ImageFormat.Bmp).FormatID)
         Dim bytes() As Byte = setting.ConvertToByteArray(bmp)
-        Assert.Equal("BM", Text.Encoding.ASCII.GetString(bytes, 0, 2))
+        Assert.Equal("FF-D8", BitConverter.ToString(bytes, 0, 2))
 
         ' Shrinks to the box keeping its shape, and never enlarges.
         Dim pic As New PictureBox With {.Width = 200, .Height = 200}
