@@ -136,8 +136,6 @@ Public Class clsMail
     Public Function getSMTPConfig() As Boolean
         Dim sConfigDs As New DataSet
         Dim rowCollection() As DataRow = Nothing
-        Dim sstr As String = ""
-        Dim dr As DataRow = Nothing
 
         Try
             ' A missing file returns False without writing to the error log.
@@ -153,36 +151,36 @@ Public Class clsMail
 
                 'SMTP Server address
                 rowCollection = .Select("name = 'smptaddr'")
-                If Not isFieldEmpty(rowCollection) Then Return False
+                If Not isFieldFilled(rowCollection) Then Return False
                 ' The value is read from column 0 while the filter uses the name column, so the
                 ' value column must come first in the XML.
                 _SmtpAddr = rowCollection(0)(0).ToString.Trim
 
                 'SMTP port number
                 rowCollection = .Select("name = 'port'")
-                If Not isFieldEmpty(rowCollection) Then Return False
+                If Not isFieldFilled(rowCollection) Then Return False
                 ' A non-numeric port throws and is logged. Fields loaded before it keep their new
                 ' values.
                 _PortNum = CType(rowCollection(0)(0).ToString.Trim, Integer)
 
                 'SMTP from 
                 rowCollection = .Select("name = 'from'")
-                If Not isFieldEmpty(rowCollection) Then Return False
+                If Not isFieldFilled(rowCollection) Then Return False
                 _EmailFr = rowCollection(0)(0).ToString.Trim
 
                 'SMTP password 
                 rowCollection = .Select("name = 'pw'")
-                If Not isFieldEmpty(rowCollection) Then Return False
+                If Not isFieldFilled(rowCollection) Then Return False
                 _EmailPw = rowCollection(0)(0).ToString.Trim
 
                 'SMTP to 
                 rowCollection = .Select("name = 'to'")
-                If Not isFieldEmpty(rowCollection) Then Return False
+                If Not isFieldFilled(rowCollection) Then Return False
                 _EmailTo = rowCollection(0)(0).ToString.Trim
 
                 'SMTP subject 
                 rowCollection = .Select("name = 'subject'")
-                If Not isFieldEmpty(rowCollection) Then Return False
+                If Not isFieldFilled(rowCollection) Then Return False
                 _EmailSub = rowCollection(0)(0).ToString.Trim
 
             End With
@@ -197,8 +195,8 @@ Public Class clsMail
         End Try
     End Function
 
-    'Check if the field is empty
-    Private Function isFieldEmpty(ByVal dr As DataRow()) As Object
+    'Check that the field has a value
+    Private Function isFieldFilled(ByVal dr As DataRow()) As Boolean
         ' Returns True only when at least one row matched and its first column is non-empty. No
         ' match or a blank value gives False, and the caller then stops loading.
         If dr.Length = 0 Then Return False
