@@ -824,38 +824,38 @@ Public Class clsSetting
 
             Select Case msLang
                 Case "tc"
-                    clsOther.addColumn(pgrd, "", "location_id", 0, 0, False, True, 0, Nothing, 16, Nothing)
-                    clsOther.addColumn(pgrd, "名稱", "location_name", 100, 0, True, True, 0, Nothing, 16, Nothing)
-                    clsOther.addColumn(pgrd, "", "location_addr", 0, 0, False, True, 0, Nothing, 16, Nothing)
-                    clsOther.addColumn(pgrd, "", "location_contact_name", 0, 0, False, True, 0, Nothing, 16, Nothing)
-                    clsOther.addColumn(pgrd, "", "location_tel", 0, 0, False, True, 0, Nothing, 16, Nothing)
-                    clsOther.addColumn(pgrd, "", "location_ip_addr", 0, 0, False, True, 0, Nothing, 16, Nothing)
-                    clsOther.addColumn(pgrd, "狀態", "status", 15, 0, True, True, 0, Nothing, 16, Nothing)
-                    clsOther.addColumn(pgrd, "", "location_status", 0, 0, False, True, 0, Nothing, 16, Nothing)
-                    clsOther.addColumn(pgrd, "", "update_by", 0, 0, False, True, 0, Nothing, 16, Nothing)
-                    clsOther.addColumn(pgrd, "", "update_dt", 0, 0, False, True, 0, Nothing, 16, Nothing)
+                    clsOther.addColumn(pgrd, "", "location_id", 0, 0, False, True, 0, Nothing, DataGridViewContentAlignment.MiddleLeft, Nothing)
+                    clsOther.addColumn(pgrd, "名稱", "location_name", 100, 0, True, True, 0, Nothing, DataGridViewContentAlignment.MiddleLeft, Nothing)
+                    clsOther.addColumn(pgrd, "", "location_addr", 0, 0, False, True, 0, Nothing, DataGridViewContentAlignment.MiddleLeft, Nothing)
+                    clsOther.addColumn(pgrd, "", "location_contact_name", 0, 0, False, True, 0, Nothing, DataGridViewContentAlignment.MiddleLeft, Nothing)
+                    clsOther.addColumn(pgrd, "", "location_tel", 0, 0, False, True, 0, Nothing, DataGridViewContentAlignment.MiddleLeft, Nothing)
+                    clsOther.addColumn(pgrd, "", "location_ip_addr", 0, 0, False, True, 0, Nothing, DataGridViewContentAlignment.MiddleLeft, Nothing)
+                    clsOther.addColumn(pgrd, "狀態", "status", 15, 0, True, True, 0, Nothing, DataGridViewContentAlignment.MiddleLeft, Nothing)
+                    clsOther.addColumn(pgrd, "", "location_status", 0, 0, False, True, 0, Nothing, DataGridViewContentAlignment.MiddleLeft, Nothing)
+                    clsOther.addColumn(pgrd, "", "update_by", 0, 0, False, True, 0, Nothing, DataGridViewContentAlignment.MiddleLeft, Nothing)
+                    clsOther.addColumn(pgrd, "", "update_dt", 0, 0, False, True, 0, Nothing, DataGridViewContentAlignment.MiddleLeft, Nothing)
                 Case "sc"
-                    clsOther.addColumn(pgrd, "", "location_id", 0, 0, False, True, 0, Nothing, 16, Nothing)
-                    clsOther.addColumn(pgrd, "名称", "location_name", 100, 0, True, True, 0, Nothing, 16, Nothing)
-                    clsOther.addColumn(pgrd, "", "location_addr", 0, 0, False, True, 0, Nothing, 16, Nothing)
-                    clsOther.addColumn(pgrd, "", "location_contact_name", 0, 0, False, True, 0, Nothing, 16, Nothing)
-                    clsOther.addColumn(pgrd, "", "location_tel", 0, 0, False, True, 0, Nothing, 16, Nothing)
-                    clsOther.addColumn(pgrd, "", "location_ip_addr", 0, 0, False, True, 0, Nothing, 16, Nothing)
-                    clsOther.addColumn(pgrd, "状态", "status", 15, 0, True, True, 0, Nothing, 16, Nothing)
-                    clsOther.addColumn(pgrd, "", "location_status", 0, 0, False, True, 0, Nothing, 16, Nothing)
-                    clsOther.addColumn(pgrd, "", "update_by", 0, 0, False, True, 0, Nothing, 16, Nothing)
-                    clsOther.addColumn(pgrd, "", "update_dt", 0, 0, False, True, 0, Nothing, 16, Nothing)
+                    clsOther.addColumn(pgrd, "", "location_id", 0, 0, False, True, 0, Nothing, DataGridViewContentAlignment.MiddleLeft, Nothing)
+                    clsOther.addColumn(pgrd, "名称", "location_name", 100, 0, True, True, 0, Nothing, DataGridViewContentAlignment.MiddleLeft, Nothing)
+                    clsOther.addColumn(pgrd, "", "location_addr", 0, 0, False, True, 0, Nothing, DataGridViewContentAlignment.MiddleLeft, Nothing)
+                    clsOther.addColumn(pgrd, "", "location_contact_name", 0, 0, False, True, 0, Nothing, DataGridViewContentAlignment.MiddleLeft, Nothing)
+                    clsOther.addColumn(pgrd, "", "location_tel", 0, 0, False, True, 0, Nothing, DataGridViewContentAlignment.MiddleLeft, Nothing)
+                    clsOther.addColumn(pgrd, "", "location_ip_addr", 0, 0, False, True, 0, Nothing, DataGridViewContentAlignment.MiddleLeft, Nothing)
+                    clsOther.addColumn(pgrd, "状态", "status", 15, 0, True, True, 0, Nothing, DataGridViewContentAlignment.MiddleLeft, Nothing)
+                    clsOther.addColumn(pgrd, "", "location_status", 0, 0, False, True, 0, Nothing, DataGridViewContentAlignment.MiddleLeft, Nothing)
+                    clsOther.addColumn(pgrd, "", "update_by", 0, 0, False, True, 0, Nothing, DataGridViewContentAlignment.MiddleLeft, Nothing)
+                    clsOther.addColumn(pgrd, "", "update_dt", 0, 0, False, True, 0, Nothing, DataGridViewContentAlignment.MiddleLeft, Nothing)
                 Case "en"
-                    clsOther.addColumn(pgrd, "", "location_id", 0, 0, False, True, 0, Nothing, 16, Nothing)
-                    clsOther.addColumn(pgrd, "Location Name", "location_name", 75, 0, True, True, 0, Nothing, 16, Nothing)
-                    clsOther.addColumn(pgrd, "", "location_addr", 0, 0, False, True, 0, Nothing, 16, Nothing)
-                    clsOther.addColumn(pgrd, "", "location_contact_name", 0, 0, False, True, 0, Nothing, 16, Nothing)
-                    clsOther.addColumn(pgrd, "", "location_tel", 0, 0, False, True, 0, Nothing, 16, Nothing)
-                    clsOther.addColumn(pgrd, "", "location_ip_addr", 0, 0, False, True, 0, Nothing, 16, Nothing)
-                    clsOther.addColumn(pgrd, "Status", "status", 40, 0, True, True, 0, Nothing, 16, Nothing)
-                    clsOther.addColumn(pgrd, "", "location_status", 0, 0, False, True, 0, Nothing, 16, Nothing)
-                    clsOther.addColumn(pgrd, "", "update_by", 0, 0, False, True, 0, Nothing, 16, Nothing)
-                    clsOther.addColumn(pgrd, "", "update_dt", 0, 0, False, True, 0, Nothing, 16, Nothing)
+                    clsOther.addColumn(pgrd, "", "location_id", 0, 0, False, True, 0, Nothing, DataGridViewContentAlignment.MiddleLeft, Nothing)
+                    clsOther.addColumn(pgrd, "Location Name", "location_name", 75, 0, True, True, 0, Nothing, DataGridViewContentAlignment.MiddleLeft, Nothing)
+                    clsOther.addColumn(pgrd, "", "location_addr", 0, 0, False, True, 0, Nothing, DataGridViewContentAlignment.MiddleLeft, Nothing)
+                    clsOther.addColumn(pgrd, "", "location_contact_name", 0, 0, False, True, 0, Nothing, DataGridViewContentAlignment.MiddleLeft, Nothing)
+                    clsOther.addColumn(pgrd, "", "location_tel", 0, 0, False, True, 0, Nothing, DataGridViewContentAlignment.MiddleLeft, Nothing)
+                    clsOther.addColumn(pgrd, "", "location_ip_addr", 0, 0, False, True, 0, Nothing, DataGridViewContentAlignment.MiddleLeft, Nothing)
+                    clsOther.addColumn(pgrd, "Status", "status", 40, 0, True, True, 0, Nothing, DataGridViewContentAlignment.MiddleLeft, Nothing)
+                    clsOther.addColumn(pgrd, "", "location_status", 0, 0, False, True, 0, Nothing, DataGridViewContentAlignment.MiddleLeft, Nothing)
+                    clsOther.addColumn(pgrd, "", "update_by", 0, 0, False, True, 0, Nothing, DataGridViewContentAlignment.MiddleLeft, Nothing)
+                    clsOther.addColumn(pgrd, "", "update_dt", 0, 0, False, True, 0, Nothing, DataGridViewContentAlignment.MiddleLeft, Nothing)
             End Select
 
             pgrd.DataSource = dbLoc.DataView
@@ -1015,17 +1015,17 @@ Public Class clsSetting
 
             Select Case msLang
                 Case "tc"
-                    clsOther.addColumn(pgrd, "", "room_id", 0, 0, False, True, 0, Nothing, 16, Nothing)
-                    clsOther.addColumn(pgrd, "房間", "room_name", 100, 0, True, True, 0, Nothing, 16, Nothing)
-                    clsOther.addColumn(pgrd, "", "location_id", 0, 0, False, True, 0, Nothing, 16, Nothing)
+                    clsOther.addColumn(pgrd, "", "room_id", 0, 0, False, True, 0, Nothing, DataGridViewContentAlignment.MiddleLeft, Nothing)
+                    clsOther.addColumn(pgrd, "房間", "room_name", 100, 0, True, True, 0, Nothing, DataGridViewContentAlignment.MiddleLeft, Nothing)
+                    clsOther.addColumn(pgrd, "", "location_id", 0, 0, False, True, 0, Nothing, DataGridViewContentAlignment.MiddleLeft, Nothing)
                 Case "sc"
-                    clsOther.addColumn(pgrd, "", "room_id", 0, 0, False, True, 0, Nothing, 16, Nothing)
-                    clsOther.addColumn(pgrd, "房间", "room_name", 100, 0, True, True, 0, Nothing, 16, Nothing)
-                    clsOther.addColumn(pgrd, "", "location_id", 0, 0, False, True, 0, Nothing, 16, Nothing)
+                    clsOther.addColumn(pgrd, "", "room_id", 0, 0, False, True, 0, Nothing, DataGridViewContentAlignment.MiddleLeft, Nothing)
+                    clsOther.addColumn(pgrd, "房间", "room_name", 100, 0, True, True, 0, Nothing, DataGridViewContentAlignment.MiddleLeft, Nothing)
+                    clsOther.addColumn(pgrd, "", "location_id", 0, 0, False, True, 0, Nothing, DataGridViewContentAlignment.MiddleLeft, Nothing)
                 Case "en"
-                    clsOther.addColumn(pgrd, "", "room_id", 0, 0, False, True, 0, Nothing, 16, Nothing)
-                    clsOther.addColumn(pgrd, "Room", "room_name", 100, 0, True, True, 0, Nothing, 16, Nothing)
-                    clsOther.addColumn(pgrd, "", "location_id", 0, 0, False, True, 0, Nothing, 16, Nothing)
+                    clsOther.addColumn(pgrd, "", "room_id", 0, 0, False, True, 0, Nothing, DataGridViewContentAlignment.MiddleLeft, Nothing)
+                    clsOther.addColumn(pgrd, "Room", "room_name", 100, 0, True, True, 0, Nothing, DataGridViewContentAlignment.MiddleLeft, Nothing)
+                    clsOther.addColumn(pgrd, "", "location_id", 0, 0, False, True, 0, Nothing, DataGridViewContentAlignment.MiddleLeft, Nothing)
             End Select
 
             pgrd.DataSource = dbRoom.DataView
@@ -2764,20 +2764,20 @@ Public Class clsSetting
 
             Select Case msLang
                 Case "sc"
-                    clsOther.addColumn(pgrd, "", "staff_id", 0, 0, False, True, 0, Nothing, 16, Nothing)
-                    clsOther.addColumn(pgrd, "医师注册编号", "staff_cmp_code", 60, 0, True, True, 0, Nothing, 16, Nothing)
-                    clsOther.addColumn(pgrd, "医师名称", "staff_name", 100, 0, True, True, 0, Nothing, 16, Nothing)
-                    clsOther.addColumn(pgrd, "cmp_order", "cmp_order", 0, 0, False, True, 0, Nothing, 16, Nothing)
+                    clsOther.addColumn(pgrd, "", "staff_id", 0, 0, False, True, 0, Nothing, DataGridViewContentAlignment.MiddleLeft, Nothing)
+                    clsOther.addColumn(pgrd, "医师注册编号", "staff_cmp_code", 60, 0, True, True, 0, Nothing, DataGridViewContentAlignment.MiddleLeft, Nothing)
+                    clsOther.addColumn(pgrd, "医师名称", "staff_name", 100, 0, True, True, 0, Nothing, DataGridViewContentAlignment.MiddleLeft, Nothing)
+                    clsOther.addColumn(pgrd, "cmp_order", "cmp_order", 0, 0, False, True, 0, Nothing, DataGridViewContentAlignment.MiddleLeft, Nothing)
                 Case "en"
-                    clsOther.addColumn(pgrd, "", "staff_id", 0, 0, False, True, 0, Nothing, 16, Nothing)
-                    clsOther.addColumn(pgrd, "CMP Code", "staff_cmp_code", 60, 0, True, True, 0, Nothing, 16, Nothing)
-                    clsOther.addColumn(pgrd, "Name", "staff_name", 100, 0, True, True, 0, Nothing, 16, Nothing)
-                    clsOther.addColumn(pgrd, "cmp_order", "cmp_order", 0, 0, False, True, 0, Nothing, 16, Nothing)
+                    clsOther.addColumn(pgrd, "", "staff_id", 0, 0, False, True, 0, Nothing, DataGridViewContentAlignment.MiddleLeft, Nothing)
+                    clsOther.addColumn(pgrd, "CMP Code", "staff_cmp_code", 60, 0, True, True, 0, Nothing, DataGridViewContentAlignment.MiddleLeft, Nothing)
+                    clsOther.addColumn(pgrd, "Name", "staff_name", 100, 0, True, True, 0, Nothing, DataGridViewContentAlignment.MiddleLeft, Nothing)
+                    clsOther.addColumn(pgrd, "cmp_order", "cmp_order", 0, 0, False, True, 0, Nothing, DataGridViewContentAlignment.MiddleLeft, Nothing)
                 Case Else
-                    clsOther.addColumn(pgrd, "", "staff_id", 0, 0, False, True, 0, Nothing, 16, Nothing)
-                    clsOther.addColumn(pgrd, "醫師註冊編號", "staff_cmp_code", 60, 0, True, True, 0, Nothing, 16, Nothing)
-                    clsOther.addColumn(pgrd, "醫師名稱", "staff_name", 100, 0, True, True, 0, Nothing, 16, Nothing)
-                    clsOther.addColumn(pgrd, "cmp_order", "cmp_order", 0, 0, False, True, 0, Nothing, 16, Nothing)
+                    clsOther.addColumn(pgrd, "", "staff_id", 0, 0, False, True, 0, Nothing, DataGridViewContentAlignment.MiddleLeft, Nothing)
+                    clsOther.addColumn(pgrd, "醫師註冊編號", "staff_cmp_code", 60, 0, True, True, 0, Nothing, DataGridViewContentAlignment.MiddleLeft, Nothing)
+                    clsOther.addColumn(pgrd, "醫師名稱", "staff_name", 100, 0, True, True, 0, Nothing, DataGridViewContentAlignment.MiddleLeft, Nothing)
+                    clsOther.addColumn(pgrd, "cmp_order", "cmp_order", 0, 0, False, True, 0, Nothing, DataGridViewContentAlignment.MiddleLeft, Nothing)
             End Select
 
             If dbCmpOrder.DataTable.Rows.Count > 0 Then
