@@ -5,7 +5,6 @@ Imports DLL_Connection
 ''' Builds the salary grid and saves salary and salary discount changes for the clinic staff setup.
 ''' </summary>
 Public Class clsSalary
-    Private EL As New DLL_Error_Log.clsErrorLog
     Private clsOthers As New DLL_Others.clsOther
     Private clsSQL As New DLL_SQL.clsSQL
 

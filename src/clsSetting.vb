@@ -2,8 +2,6 @@ Imports System.IO
 Imports System.Windows.Forms
 Imports Microsoft.Win32
 Imports SevenZip
-Imports System.Reflection
-Imports System.Security.AccessControl
 Imports System.Drawing.Drawing2D
 
 Public Class clsSetting
@@ -12,11 +10,8 @@ Public Class clsSetting
     Private clsSQL As New DLL_SQL.clsSQL
     Private msLang As String = "tc"
     Private sPWD As String = ""
-    Private sMsg As String = ""
-    Private sCap As String = ""
     Private isSendMail As Boolean = False
     Private clsMail As New clsMail()
-    Private dtConnID As DataTable
     Private clsOther As New DLL_Others.clsOther
 
     Public Sub New(ByVal msLang As String)
@@ -1591,7 +1586,6 @@ Public Class clsSetting
     ''' </summary>
     Public Function bDatabaseRecovery(ByVal psRecoverPath As String, ByVal psStaff As String) As Boolean
         Dim db As New DLL_Connection.clsDB
-        Dim sPath As String = ""
         Dim sRootPath As String = ""
         Dim sDataPath As String = ""
 
@@ -1653,7 +1647,7 @@ Public Class clsSetting
                 ' An archive without images leaves C:/image as it is.
                 If dataDir.Exists Then
                     For Each fi As DirectoryInfo In dataDir.GetDirectories()
-                        If fi.Name.ToString().ToLower().Equals("image") Then
+                        If fi.Name.ToLower().Equals("image") Then
                             ' Directory.Move fails when the target exists, so an existing C:/image
                             ' is first renamed with a yyyyMMdd_HHmmss suffix and kept. A move also
                             ' fails across volumes; with the data directory off drive C the
@@ -1835,13 +1829,6 @@ Public Class clsSetting
     Public Function bRefreshCMPSche(ByVal psStaffID As String, ByVal psLocationID As String, ByVal poptAll As RadioButton, _
                                      ByVal poptPeriod As RadioButton, ByVal pdtStart As DateTimePicker, ByVal pdtEnd As DateTimePicker, _
                                      ByVal pgrd As DataGridView, Optional ByVal bChangeDate As Boolean = False) As Boolean
-        Dim sColName As String = ""
-        Dim sSche() As String = Nothing
-        Dim sStart As String = ""
-        Dim sEnd As String = ""
-        Dim bRestTime As Boolean = False
-        Dim iRowindex As Integer = 0
-
         Try
             ' Filter: this staff at this location with status 1.
             dbCMPSche.DataView.RowFilter = "staff_id = '" & psStaffID & "' AND cmpSchedule_location_id = " & psLocationID & " AND cmpSchedule_status = 1 "
@@ -2321,7 +2308,7 @@ Public Class clsSetting
     ''' </summary>
     Public Function bSaveCMPSche(ByVal bCMPSche() As Boolean, ByVal pdv As DataView, ByVal psStaff As String, ByVal psLocationId As String) As Boolean
         Dim dr() As DataRow = Nothing
-        Dim dt, dtAllSort As DataTable
+        Dim dt As DataTable
         Try
             ' Read before any write, so the checks below see cmp_order as stored before this save.
             ' Backslashes and quotes are escaped for the SQL text.
