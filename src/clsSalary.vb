@@ -13,7 +13,7 @@ Public Class clsSalary
     Private dbPayItem As New clsDB
 
     Private msLang As String = "tc"
-    Private miGuard As String = 0
+    Private miGuard As Integer = 0
 
     Public Sub New(ByVal psLang As String, ByVal piGuard As Integer)
         msLang = psLang

@@ -538,14 +538,14 @@ Public Class clsSetting
 
     Public Function ConvertToByteArray(ByVal value As Bitmap) As Byte()
         ' If GetEncoder finds no matching codec this is Nothing, and Save throws to the caller.
-        Dim jgpEncoder As Imaging.ImageCodecInfo = GetEncoder(Imaging.ImageFormat.Jpeg)
+        Dim jpgEncoder As Imaging.ImageCodecInfo = GetEncoder(Imaging.ImageFormat.Jpeg)
         Dim myEncoder As Imaging.Encoder = Imaging.Encoder.Quality
         Dim myEncoderParameters As New Imaging.EncoderParameters(1)
         Dim myEncoderParameter As New Imaging.EncoderParameter(myEncoder, 50L)
         myEncoderParameters.Param(0) = myEncoderParameter
 
         Using imgStream As New MemoryStream()
-            value.Save(imgStream, jgpEncoder, myEncoderParameters)
+            value.Save(imgStream, jpgEncoder, myEncoderParameters)
             Return imgStream.ToArray()
         End Using
     End Function
