@@ -2268,7 +2268,6 @@ Public Class clsSetting
     ''' Validate the inserted new schedule whether their ID is the same
     ''' </summary>
     Private Sub validateCMPScheduleID()
-        Dim dr() As DataRow = Nothing
         Dim db As New DLL_Connection.clsDB
         Dim sID As String = ""
         Dim sNewID As String = ""
@@ -2307,7 +2306,6 @@ Public Class clsSetting
     ''' least bCMPSche.Length rows.
     ''' </summary>
     Public Function bSaveCMPSche(ByVal bCMPSche() As Boolean, ByVal pdv As DataView, ByVal psStaff As String, ByVal psLocationId As String) As Boolean
-        Dim dr() As DataRow = Nothing
         Dim dt As DataTable
         Try
             ' Read before any write, so the checks below see cmp_order as stored before this save.
